@@ -1,0 +1,220 @@
+/*
+ * Stand-in for the named-pipe calls of Windows' kernel32 that IpcIO (src/ipc.pipe.vb) declares,
+ * for Mono on Linux, where there is no kernel32. Built into libkernel32.so beside Lanvevo.exe.
+ *
+ * A pipe \\.\pipe\NAME is a Unix-domain SOCK_SEQPACKET socket (it keeps message boundaries, as
+ * PIPE_TYPE_MESSAGE does) bound in Linux's abstract namespace under that same name. All the
+ * instances one process creates of a name share one listening socket. Handles are small positive
+ * numbers; -1 is INVALID_HANDLE_VALUE. Each failure sets the Win32 error code both in errno
+ * (Mono's Marshal.GetLastWin32Error reads errno after a Declare call) and for GetLastError.
+ */
+#define _GNU_SOURCE
+#include <errno.h>
+#include <fcntl.h>
+#include <pthread.h>
+#include <stddef.h>
+#include <stdint.h>
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+#include <sys/ioctl.h>
+#include <sys/socket.h>
+#include <sys/un.h>
+#include <unistd.h>
+
+#define ERROR_FILE_NOT_FOUND 2
+#define ERROR_TOO_MANY_OPEN_FILES 4
+#define ERROR_INVALID_HANDLE 6
+#define ERROR_BROKEN_PIPE 109
+#define ERROR_PIPE_BUSY 231
+#define ERROR_MORE_DATA 234
+#define MAX_HANDLES 1024
+#define MAX_NAMES 64
+
+/* A pipe end: listener >= 0 for a server instance; fd is the connection, or -1. rest holds what
+   ReadFile has not yet handed on of a message longer than the caller's buffer. */
+typedef struct { int used, listener, fd; char *rest; int restlen, restoff; } pipe_handle;
+
+static pipe_handle handles[MAX_HANDLES];
+static struct { char name[sizeof(((struct sockaddr_un *)0)->sun_path)]; int fd; } listeners[MAX_NAMES];
+static int listener_count;
+static pthread_mutex_t table_lock = PTHREAD_MUTEX_INITIALIZER;
+static __thread long long last_error;
+
+static int fail(int code) { last_error = code; errno = code; return 0; }
+
+static socklen_t pipe_address(const char *name, struct sockaddr_un *address) {
+    size_t n = strlen(name);
+    if (n > sizeof(address->sun_path) - 1) n = sizeof(address->sun_path) - 1;
+    memset(address, 0, sizeof *address);
+    address->sun_family = AF_UNIX;
+    memcpy(address->sun_path + 1, name, n);   /* a leading NUL puts it in the abstract namespace */
+    return offsetof(struct sockaddr_un, sun_path) + 1 + n;
+}
+
+static intptr_t new_handle(int listener, int fd) {
+    intptr_t h = -1;
+    pthread_mutex_lock(&table_lock);
+    for (int i = 0; i < MAX_HANDLES && h < 0; i++)
+        if (!handles[i].used) {
+            handles[i] = (pipe_handle){1, listener, fd, NULL, 0, 0};
+            h = i + 1;
+        }
+    pthread_mutex_unlock(&table_lock);
+    if (h < 0) fail(ERROR_TOO_MANY_OPEN_FILES);
+    return h;
+}
+
+static pipe_handle *connected(intptr_t h) {
+    if (h >= 1 && h <= MAX_HANDLES && handles[h - 1].used && handles[h - 1].fd >= 0) return &handles[h - 1];
+    fail(ERROR_INVALID_HANDLE);
+    return NULL;
+}
+
+static void drop_connection(pipe_handle *p) {
+    if (p->fd >= 0) close(p->fd);
+    free(p->rest);
+    p->fd = -1;
+    p->rest = NULL;
+}
+
+intptr_t CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int max_instances,
+                          int out_buffer_size, int in_buffer_size, int default_timeout, void *security) {
+    int listener = -1;
+    pthread_mutex_lock(&table_lock);
+    for (int i = 0; i < listener_count; i++)
+        if (strcmp(listeners[i].name, name) == 0) listener = listeners[i].fd;
+    if (listener < 0 && listener_count < MAX_NAMES) {
+        struct sockaddr_un address;
+        socklen_t length = pipe_address(name, &address);
+        int fd = socket(AF_UNIX, SOCK_SEQPACKET | SOCK_CLOEXEC, 0);
+        if (fd >= 0 && bind(fd, (struct sockaddr *)&address, length) == 0 && listen(fd, max_instances) == 0) {
+            snprintf(listeners[listener_count].name, sizeof listeners[0].name, "%s", name);
+            listeners[listener_count++].fd = listener = fd;
+        } else if (fd >= 0) {
+            close(fd);
+        }
+    }
+    pthread_mutex_unlock(&table_lock);
+    if (listener < 0) {
+        fail(ERROR_PIPE_BUSY);   /* another process serves this name */
+        return -1;
+    }
+    return new_handle(listener, -1);
+}
+
+/* Blocks until a client connects to the instance. */
+int ConnectNamedPipe(intptr_t h, void *overlapped) {
+    if (h < 1 || h > MAX_HANDLES || !handles[h - 1].used || handles[h - 1].listener < 0)
+        return fail(ERROR_INVALID_HANDLE);
+    int fd;
+    do fd = accept4(handles[h - 1].listener, NULL, NULL, SOCK_CLOEXEC); while (fd < 0 && errno == EINTR);
+    if (fd < 0) return fail(ERROR_BROKEN_PIPE);
+    handles[h - 1].fd = fd;
+    return 1;
+}
+
+int DisconnectNamedPipe(intptr_t h) {
+    pipe_handle *p = connected(h);
+    if (!p) return 0;
+    drop_connection(p);
+    return 1;
+}
+
+int CloseHandle(intptr_t h) {
+    if (h < 1 || h > MAX_HANDLES || !handles[h - 1].used) return fail(ERROR_INVALID_HANDLE);
+    drop_connection(&handles[h - 1]);
+    handles[h - 1].used = 0;
+    return 1;
+}
+
+long long GetLastError(void) { return last_error; }
+
+int FlushFileBuffers(intptr_t h) { return connected(h) ? 1 : 0; }
+
+/* The Declare passes the three counts as 64-bit values: each that is not 0 is a pointer. */
+int PeekNamedPipe(intptr_t h, void *buffer, int buffer_size, long long bytes_read,
+                  long long total_bytes_avail, long long bytes_left_this_message) {
+    pipe_handle *p = connected(h);
+    int avail = 0;
+    if (!p) return 0;
+    if (p->rest) avail = p->restlen - p->restoff;
+    else if (ioctl(p->fd, FIONREAD, &avail) < 0) return fail(ERROR_BROKEN_PIPE);
+    if (total_bytes_avail) *(uint32_t *)(intptr_t)total_bytes_avail = avail;
+    return 1;
+}
+
+/* Hands on one message; one longer than the buffer comes in parts, each but the last failing
+   with ERROR_MORE_DATA. */
+int ReadFile(intptr_t h, char *buffer, int size, int *bytes_read, intptr_t overlapped) {
+    pipe_handle *p = connected(h);
+    *bytes_read = 0;
+    if (!p) return 0;
+    if (!p->rest) {
+        ssize_t length, got;
+        do length = recv(p->fd, NULL, 0, MSG_PEEK | MSG_TRUNC); while (length < 0 && errno == EINTR);
+        if (length <= 0) return fail(ERROR_BROKEN_PIPE);
+        p->rest = malloc(length);
+        do got = recv(p->fd, p->rest, length, 0); while (got < 0 && errno == EINTR);
+        if (got <= 0) {
+            free(p->rest);
+            p->rest = NULL;
+            return fail(ERROR_BROKEN_PIPE);
+        }
+        p->restlen = got;
+        p->restoff = 0;
+    }
+    int n = p->restlen - p->restoff < size ? p->restlen - p->restoff : size;
+    memcpy(buffer, p->rest + p->restoff, n);
+    p->restoff += n;
+    *bytes_read = n;
+    if (p->restoff < p->restlen) return fail(ERROR_MORE_DATA);
+    free(p->rest);
+    p->rest = NULL;
+    return 1;
+}
+
+int WriteFile(intptr_t h, const char *buffer, int size, int *bytes_written, intptr_t overlapped) {
+    pipe_handle *p = connected(h);
+    ssize_t sent;
+    *bytes_written = 0;
+    if (!p) return 0;
+    do sent = send(p->fd, buffer, size, MSG_NOSIGNAL); while (sent < 0 && errno == EINTR);
+    if (sent < 0) return fail(ERROR_BROKEN_PIPE);
+    *bytes_written = sent;
+    return 1;
+}
+
+/* Connects as a client. */
+intptr_t CreateFileA(const char *name, int desired_access, int share_mode, void *security,
+                     int creation_disposition, int flags_and_attributes, int template_file) {
+    struct sockaddr_un address;
+    socklen_t length = pipe_address(name, &address);
+    int fd = socket(AF_UNIX, SOCK_SEQPACKET | SOCK_CLOEXEC | SOCK_NONBLOCK, 0), r = -1;
+    if (fd >= 0) do r = connect(fd, (struct sockaddr *)&address, length); while (r < 0 && errno == EINTR);
+    if (r < 0) {
+        int code = errno == EAGAIN ? ERROR_PIPE_BUSY : ERROR_FILE_NOT_FOUND;   /* EAGAIN: backlog full */
+        if (fd >= 0) close(fd);
+        fail(code);
+        return -1;
+    }
+    fcntl(fd, F_SETFL, fcntl(fd, F_GETFL) & ~O_NONBLOCK);
+    intptr_t h = new_handle(-1, fd);
+    if (h < 0) close(fd);
+    return h;
+}
+
+/* Answers whether a server listens on the name, from /proc/net/unix, without connecting to it. */
+long long WaitNamedPipeA(const char *name, long long timeout) {
+    char line[512], path[300], wanted[300];
+    unsigned long flags;
+    int found = 0;
+    FILE *f = fopen("/proc/net/unix", "r");
+    snprintf(wanted, sizeof wanted, "@%s", name);
+    while (f && !found && fgets(line, sizeof line, f))
+        found = sscanf(line, "%*s %*s %*s %lx %*s %*s %*s %299s", &flags, path) == 2 &&
+                (flags & 0x10000) && strcmp(path, wanted) == 0;   /* 0x10000: listening */
+    if (f) fclose(f);
+    if (!found) fail(ERROR_FILE_NOT_FOUND);
+    return found;
+}
