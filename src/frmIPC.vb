@@ -153,6 +153,9 @@ Public Class frmIPC
 
 #Region "Structures"
 
+    Private Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hWnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+
     Private Structure COPYDATASTRUCT
         Public dwData As Integer
         Public cbData As Integer
