@@ -86,19 +86,19 @@ Public Class clsSoftPhone
     Public Sub SetPhoneStats(ByVal xml As XmlDocument)
         ' The attribute text is converted implicitly to Boolean, so a value VB cannot convert
         ' throws here.
-        Me.Mute = xml.DocumentElement.Attributes.Item("mute").Value()
+        Me.Mute = xml.DocumentElement.Attributes.ItemOf("mute").Value()
         Dim xmlXPhone = xml.DocumentElement.FirstChild()
         ' Val reads leading digits and gives 0 for non-numeric text, e.g. "3x" becomes 3.
-        Me.LineCount = Val(xmlXPhone.Attributes.Item("count").Value)
-        Me.CurrentLineID = Val(xmlXPhone.Attributes.Item("currentid").Value)
+        Me.LineCount = Val(xmlXPhone.Attributes.ItemOf("count").Value)
+        Me.CurrentLineID = Val(xmlXPhone.Attributes.ItemOf("currentid").Value)
         For Each ChildNode As XmlNode In xmlXPhone.ChildNodes
-            Dim LineId As Integer = Val(ChildNode.Attributes.Item("id").Value)
+            Dim LineId As Integer = Val(ChildNode.Attributes.ItemOf("id").Value)
             Dim AVirtualLine As clsVirtualLine = Me.VirtualLine(LineId)
             ' Entries whose id is outside 1..6 are skipped, so those lines keep their previous
             ' state.
             If AVirtualLine IsNot Nothing Then
-                AVirtualLine.State = Me.Str2LineCallState(ChildNode.Attributes.Item("state").Value)
-                AVirtualLine.RemoteParty = ChildNode.Attributes.Item("remoteparty").Value
+                AVirtualLine.State = Me.Str2LineCallState(ChildNode.Attributes.ItemOf("state").Value)
+                AVirtualLine.RemoteParty = ChildNode.Attributes.ItemOf("remoteparty").Value
             End If
         Next
     End Sub

@@ -61,6 +61,7 @@ Public Class frmMain
                     F = True
                 End If
                 If (FCurrentDevice IsNot Nothing) Then
+                    SetDeviceHook(F)
                 End If
             Case Else
                 MyBase.WndProc(m)
