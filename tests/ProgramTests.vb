@@ -1,0 +1,142 @@
+Imports System.Threading
+
+''' <summary>
+''' One test a job of shared/JOBS.md, each on the program started anew.
+''' </summary>
+Public Class ProgramTests
+    Implements IDisposable
+
+    Public Sub New()
+        StartProgram()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        EndProgram()
+    End Sub
+
+    Private Shared Function Status(ByVal Mute As String, ByVal Line1 As String) As String
+        Return "<Phone mute=""" & Mute & """><Lines count=""2"" currentid=""1""><Line id=""1"" state=""" & Line1 &
+               """ remoteparty=""555""/><Line id=""2"" state=""idle"" remoteparty=""""/></Lines></Phone>"
+    End Function
+
+    ''' <summary>
+    ''' The window manager takes a moment to show a change of the window's state.
+    ''' </summary>
+    Private Shared Sub WaitForWindow(ByVal State As FormWindowState)
+        WaitUntil(Function() Ask(Function() Form.WindowState = State), "the window is not " & State.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub StartOpensTheSoftphoneChannelAfterTheVersionCheck()
+        ' A failed check would have stopped the load at its message box, or closed the window.
+        Assert.True(Ask(Function() Form.Visible))
+        Send("<Command Value=""none""/>")
+    End Sub
+
+    <Fact>
+    Public Sub ConnectAndDisconnectButtons()
+        Run(Sub() Form.btnConnect.PerformClick())
+        Expect("Connect: softphone XPHONE")
+        Expect("Headset: Lock")
+        Assert.True(Ask(Function() Form.cmbDevice.Items.Count = 1 And Form.btnDisconnect.Enabled And Not Form.btnConnect.Enabled))
+        Run(Sub() Form.btnDisconnect.PerformClick())
+        Expect("Headset: Unlock")
+        Assert.True(Ask(Function() Form.cmbDevice.Items.Count = 0 And Form.btnConnect.Enabled And Not Form.btnDisconnect.Enabled))
+    End Sub
+
+    <Fact>
+    Public Sub DevicesFollowTheServiceAndTheAudioName()
+        Environment.SetEnvironmentVariable("JABRA_DEVICES", "Headset A;Headset B")
+        Try
+            Init("headset b")
+        Finally
+            Environment.SetEnvironmentVariable("JABRA_DEVICES", Nothing)
+        End Try
+        Expect("Headset A: Lock")
+        Expect("Headset A: Unlock")
+        Expect("Headset B: Lock")
+        Assert.Equal("Headset B", Ask(Function() Form.cmbDevice.SelectedItem.ToString()))
+        Headset.Type("detach Headset B")
+        WaitUntil(Function() Ask(Function() Form.cmbDevice.Items.Count = 1), "Headset B stays in the list")
+        Headset.Type("shutdown")
+        WaitUntil(Function() Ask(Function() Form.btnConnect.Enabled And Form.cmbDevice.Items.Count = 0), "still connected")
+    End Sub
+
+    <Fact>
+    Public Sub SoftphoneCommandsConnectShowAndEndTheProgram()
+        Init()
+        Expect("Headset: Lock")
+        Run(Sub() Form.btnClose.PerformClick())
+        WaitForWindow(FormWindowState.Minimized)
+        Send("<Command Value=""configure""/>")
+        WaitForWindow(FormWindowState.Normal)
+        Send("<Command Value=""terminate""/>")
+        Expect("Headset: Unlock")
+        Assert.True(UIThread.Join(10000), "the program goes on")
+    End Sub
+
+    <Fact>
+    Public Sub PhoneStatusDrivesRingerHookAndMute()
+        Init()
+        Expect("Headset: Lock")
+        Send(Status("true", "offering"))
+        Expect("Headset: SetRinger True")
+        Expect("Headset: SetMicrophoneMute True")
+        Send(Status("false", "connected"))
+        Expect("Headset: SetRinger False")
+        Expect("Headset: SetHookState True")
+        Expect("Headset: SetMicrophoneMute False")
+    End Sub
+
+    <Fact>
+    Public Sub HeadsetButtonsReachTheSoftphone()
+        Init()
+        Expect("Headset: Lock")
+        Send(Status("false", "idle"))
+        Expect("Headset: SetMicrophoneMute False")
+        Headset.Type("Hook True")
+        Expect("Headset: SetHookState True")
+        Assert.Contains("Type=""ButtonEvent"" Value=""23""", NextButtonCommand())
+        Headset.Type("KeyPad7 True")
+        Headset.Type("KeyPad7 False")
+        Assert.Contains("Value=""7""", NextButtonCommand())
+        Headset.Type("Flash True")
+        Headset.Type("Flash True")
+        Assert.Contains("Value=""24""", NextButtonCommand())
+        ' Nothing came of the key's press and of the first Flash.
+        Thread.Sleep(300)
+        Assert.Empty(ButtonCommands)
+    End Sub
+
+    <Fact>
+    Public Sub WindowOnlyHidesUntilTheSessionEnds()
+        Run(Sub() Form.btnClose.PerformClick())
+        WaitForWindow(FormWindowState.Minimized)
+        Run(Sub() Form.WindowState = FormWindowState.Normal)
+        WaitForWindow(FormWindowState.Normal)
+        Run(Sub() Form.Close())
+        WaitForWindow(FormWindowState.Minimized)
+        SendWindowMessage(&H11, 0)
+        Run(Sub() Form.Close())
+        Assert.True(UIThread.Join(10000), "the window stays open")
+    End Sub
+
+    <Fact>
+    Public Sub SetDeviceHookMessageSetsTheHeadsetsHook()
+        Init()
+        Expect("Headset: Lock")
+        SendWindowMessage(&H401, 1)
+        Expect("Headset: SetHookState True")
+        SendWindowMessage(&H401, 0)
+        Expect("Headset: SetHookState False")
+    End Sub
+
+    <Fact>
+    Public Sub ChannelsAreOnePerNameAndNeedAListener()
+        Assert.True(sipcPipeCreateChannel("Rules-Channel", Nothing))
+        Assert.False(sipcPipeCreateChannel("RULES-channel", Nothing))
+        Assert.Equal(TSimpleIpcPipeSendResultType.rtChannelNotFound, sipcSendMessage("Nobody-Listens", "<x/>", Nothing))
+        Assert.True(sipcPipeDestroyChannel("rules-CHANNEL"))
+        Assert.False(PublicIpcChannelExists("Rules-Channel"))
+    End Sub
+End Class
