@@ -4,9 +4,10 @@
  *
  * A pipe \\.\pipe\NAME is a Unix-domain SOCK_SEQPACKET socket (it keeps message boundaries, as
  * PIPE_TYPE_MESSAGE does) bound in Linux's abstract namespace under that same name. All the
- * instances one process creates of a name share one listening socket. Handles are small positive
- * numbers; -1 is INVALID_HANDLE_VALUE. Each failure sets the Win32 error code both in errno
- * (Mono's Marshal.GetLastWin32Error reads errno after a Declare call) and for GetLastError.
+ * instances one process creates of a name share one listening socket, closed with the last of
+ * them. Handles are small positive numbers; -1 is INVALID_HANDLE_VALUE. Each failure sets the
+ * Win32 error code both in errno (Mono's Marshal.GetLastWin32Error reads errno after a Declare
+ * call) and for GetLastError.
  */
 #define _GNU_SOURCE
 #include <errno.h>
@@ -36,7 +37,7 @@
 typedef struct { int used, listener, fd; char *rest; int restlen, restoff; } pipe_handle;
 
 static pipe_handle handles[MAX_HANDLES];
-static struct { char name[sizeof(((struct sockaddr_un *)0)->sun_path)]; int fd; } listeners[MAX_NAMES];
+static struct { char name[sizeof(((struct sockaddr_un *)0)->sun_path)]; int fd, instances; } listeners[MAX_NAMES];
 static int listener_count;
 static pthread_mutex_t table_lock = PTHREAD_MUTEX_INITIALIZER;
 static __thread long long last_error;
@@ -80,16 +81,19 @@ static void drop_connection(pipe_handle *p) {
 
 intptr_t CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int max_instances,
                           int out_buffer_size, int in_buffer_size, int default_timeout, void *security) {
-    int listener = -1;
+    int listener = -1, i;
     pthread_mutex_lock(&table_lock);
-    for (int i = 0; i < listener_count; i++)
+    for (i = 0; i < listener_count && listener < 0; i++)
         if (strcmp(listeners[i].name, name) == 0) listener = listeners[i].fd;
-    if (listener < 0 && listener_count < MAX_NAMES) {
+    if (listener >= 0) {
+        listeners[i - 1].instances++;
+    } else if (listener_count < MAX_NAMES) {
         struct sockaddr_un address;
         socklen_t length = pipe_address(name, &address);
         int fd = socket(AF_UNIX, SOCK_SEQPACKET | SOCK_CLOEXEC, 0);
         if (fd >= 0 && bind(fd, (struct sockaddr *)&address, length) == 0 && listen(fd, max_instances) == 0) {
             snprintf(listeners[listener_count].name, sizeof listeners[0].name, "%s", name);
+            listeners[listener_count].instances = 1;
             listeners[listener_count++].fd = listener = fd;
         } else if (fd >= 0) {
             close(fd);
@@ -103,12 +107,12 @@ intptr_t CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int ma
     return new_handle(listener, -1);
 }
 
-/* Blocks until a client connects to the instance. */
+/* Blocks until a client connects to the instance. A signal (Mono sends one to end the thread at
+   the program's end) ends the wait with a failure, as do all the calls' waits here. */
 int ConnectNamedPipe(intptr_t h, void *overlapped) {
     if (h < 1 || h > MAX_HANDLES || !handles[h - 1].used || handles[h - 1].listener < 0)
         return fail(ERROR_INVALID_HANDLE);
-    int fd;
-    do fd = accept4(handles[h - 1].listener, NULL, NULL, SOCK_CLOEXEC); while (fd < 0 && errno == EINTR);
+    int fd = accept4(handles[h - 1].listener, NULL, NULL, SOCK_CLOEXEC);
     if (fd < 0) return fail(ERROR_BROKEN_PIPE);
     handles[h - 1].fd = fd;
     return 1;
@@ -124,7 +128,14 @@ int DisconnectNamedPipe(intptr_t h) {
 int CloseHandle(intptr_t h) {
     if (h < 1 || h > MAX_HANDLES || !handles[h - 1].used) return fail(ERROR_INVALID_HANDLE);
     drop_connection(&handles[h - 1]);
+    pthread_mutex_lock(&table_lock);
+    for (int i = 0; i < listener_count; i++)
+        if (listeners[i].fd == handles[h - 1].listener && --listeners[i].instances == 0) {
+            close(listeners[i].fd);
+            listeners[i] = listeners[--listener_count];
+        }
     handles[h - 1].used = 0;
+    pthread_mutex_unlock(&table_lock);
     return 1;
 }
 
@@ -152,10 +163,10 @@ int ReadFile(intptr_t h, char *buffer, int size, int *bytes_read, intptr_t overl
     if (!p) return 0;
     if (!p->rest) {
         ssize_t length, got;
-        do length = recv(p->fd, NULL, 0, MSG_PEEK | MSG_TRUNC); while (length < 0 && errno == EINTR);
+        length = recv(p->fd, NULL, 0, MSG_PEEK | MSG_TRUNC);
         if (length <= 0) return fail(ERROR_BROKEN_PIPE);
         p->rest = malloc(length);
-        do got = recv(p->fd, p->rest, length, 0); while (got < 0 && errno == EINTR);
+        got = recv(p->fd, p->rest, length, 0);
         if (got <= 0) {
             free(p->rest);
             p->rest = NULL;
@@ -179,7 +190,7 @@ int WriteFile(intptr_t h, const char *buffer, int size, int *bytes_written, intp
     ssize_t sent;
     *bytes_written = 0;
     if (!p) return 0;
-    do sent = send(p->fd, buffer, size, MSG_NOSIGNAL); while (sent < 0 && errno == EINTR);
+    sent = send(p->fd, buffer, size, MSG_NOSIGNAL);
     if (sent < 0) return fail(ERROR_BROKEN_PIPE);
     *bytes_written = sent;
     return 1;
@@ -191,7 +202,7 @@ intptr_t CreateFileA(const char *name, int desired_access, int share_mode, void 
     struct sockaddr_un address;
     socklen_t length = pipe_address(name, &address);
     int fd = socket(AF_UNIX, SOCK_SEQPACKET | SOCK_CLOEXEC | SOCK_NONBLOCK, 0), r = -1;
-    if (fd >= 0) do r = connect(fd, (struct sockaddr *)&address, length); while (r < 0 && errno == EINTR);
+    if (fd >= 0) r = connect(fd, (struct sockaddr *)&address, length);
     if (r < 0) {
         int code = errno == EAGAIN ? ERROR_PIPE_BUSY : ERROR_FILE_NOT_FOUND;   /* EAGAIN: backlog full */
         if (fd >= 0) close(fd);
