@@ -1,7 +1,7 @@
 Imports System.Threading
 
 ''' <summary>
-''' One test a job of shared/JOBS.md, each on the program started anew.
+''' One test a job of shared/JOBS.md, each on the program started anew in this process.
 ''' </summary>
 Public Class ProgramTests
     Implements IDisposable
@@ -63,19 +63,6 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub SoftphoneCommandsConnectShowAndEndTheProgram()
-        Init()
-        Expect("Headset: Lock")
-        Run(Sub() Form.btnClose.PerformClick())
-        WaitForWindow(FormWindowState.Minimized)
-        Send("<Command Value=""configure""/>")
-        WaitForWindow(FormWindowState.Normal)
-        Send("<Command Value=""terminate""/>")
-        Expect("Headset: Unlock")
-        Assert.True(UIThread.Join(10000), "the program goes on")
-    End Sub
-
-    <Fact>
     Public Sub PhoneStatusDrivesRingerHookAndMute()
         Init()
         Expect("Headset: Lock")
@@ -109,13 +96,18 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub WindowOnlyHidesUntilTheSessionEnds()
+    Public Sub WindowOnlyHidesUntilTheSessionEndsAndConfigureShowsIt()
+        WaitForWindow(FormWindowState.Normal) ' as Mono shows it at the start
         Run(Sub() Form.btnClose.PerformClick())
         WaitForWindow(FormWindowState.Minimized)
         Run(Sub() Form.WindowState = FormWindowState.Normal)
         WaitForWindow(FormWindowState.Normal)
         Run(Sub() Form.Close())
         WaitForWindow(FormWindowState.Minimized)
+        ' The softphone's configure shows it again (a tray double-click has no tray here). Mono makes
+        ' the window anew for its place in the taskbar, and then is slow to tell its state.
+        Send("<Command Value=""configure""/>")
+        WaitUntil(Function() Ask(Function() Form.ShowInTaskbar), "configure did not show the window")
         SendWindowMessage(&H11, 0)
         Run(Sub() Form.Close())
         Assert.True(UIThread.Join(10000), "the window stays open")
@@ -138,5 +130,37 @@ Public Class ProgramTests
         Assert.Equal(TSimpleIpcPipeSendResultType.rtChannelNotFound, sipcSendMessage("Nobody-Listens", "<x/>", Nothing))
         Assert.True(sipcPipeDestroyChannel("rules-CHANNEL"))
         Assert.False(PublicIpcChannelExists("Rules-Channel"))
+    End Sub
+End Class
+
+''' <summary>
+''' The program started as its users start it, in a process of its own.
+''' </summary>
+Public Class ProgramProcessTests
+
+    <Fact>
+    Public Sub SoftphoneCommandsConnectAndEndTheProgram()
+        Dim Start As New ProcessStartInfo("mono", """" & GetType(frmMain).Assembly.Location & """")
+        Start.UseShellExecute = False
+        Start.RedirectStandardInput = True
+        Start.RedirectStandardOutput = True
+        ForgetShown()
+        Using Program As Process = Process.Start(Start)
+            Try
+                AddHandler Program.OutputDataReceived, Sub(sender, e) Console.WriteLine(e.Data)
+                Program.BeginOutputReadLine()
+                WaitUntil(Function() sipcSendMessage(SoftphoneChannel, "<Command Value=""none""/>", Nothing) = TSimpleIpcPipeSendResultType.rtOK,
+                          "the program does not answer")
+                Init()
+                Expect("Headset: Lock")
+                Send("<Command Value=""terminate""/>")
+                Expect("Headset: Unlock")
+                Assert.True(Program.WaitForExit(10000), "the program goes on")
+            Finally
+                If Not Program.HasExited Then
+                    Program.Kill()
+                End If
+            End Try
+        End Using
     End Sub
 End Class

@@ -2,6 +2,8 @@ Imports System.Collections.Concurrent
 Imports System.Reflection
 Imports System.Threading
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The program as the tests reach it: frmMain on a thread of its own that runs its message loop,
 ''' with its real pipe channel and the headset stand-in behind it. What the stand-in shows on its
@@ -44,19 +46,25 @@ Friend Module TheProgram
         UIThread.IsBackground = True
         UIThread.Start()
         Assert.True(Loaded.Wait(20000), "frmMain did not load")
+        ForgetShown()
+    End Sub
+
+    ''' <summary>
+    ''' Expect looks only at what is shown from now on.
+    ''' </summary>
+    Friend Sub ForgetShown()
         SyncLock Console.Out
             Mark = Log.ToString().Length
         End SyncLock
     End Sub
 
     ''' <summary>
-    ''' Ends the program as the end of its process would: the window closes at the session's end,
-    ''' and the server thread of its softphone channel, which nothing in the program stops, stops.
+    ''' Ends the program as the softphone does, and then as the end of its process would: the
+    ''' server thread of its softphone channel, which nothing in the program stops, stops.
     ''' </summary>
     Friend Sub EndProgram()
         If UIThread.IsAlive Then
-            SendWindowMessage(&H11, 0)
-            Run(Sub() Form.Close())
+            Send("<Command Value=""terminate""/>")
             Assert.True(UIThread.Join(10000), "the window stays open")
         End If
         Dim Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
@@ -64,10 +72,8 @@ Friend Module TheProgram
         For Each Server As SimplePipeServer In CType(GetType(ChannelList).GetField("col", Flags).GetValue(Channels), ArrayList)
             Server.terminate()
             sipcSendMessage(Server.name, "", Nothing) ' an empty message wakes it, and is dropped
+            WaitUntil(Function() WaitNamedPipe("\\.\pipe\" & Server.name, 0) = 0, "the channel stays open")
         Next
-        Dim Left As String = Nothing
-        While ButtonCommands.TryTake(Left)
-        End While
     End Sub
 
     ''' <summary>
@@ -122,15 +128,21 @@ Friend Module TheProgram
                           Mark = At + Text.Length
                       End If
                       Return At >= 0
-                  End Function, "not shown: " & Text)
+                  End Function, "not shown: " & Text & " in: " & Log.ToString().Substring(Mark))
     End Sub
 
     Friend Sub WaitUntil(ByVal Condition As Func(Of Boolean), ByVal What As String)
         Dim Limit As DateTime = DateTime.Now.AddSeconds(10)
-        While Not Condition()
+        Do
+            Try
+                If Condition() Then
+                    Return
+                End If
+            Catch ex As InvalidOperationException ' the window is being made anew, and has no handle
+            End Try
             Assert.True(DateTime.Now < Limit, What)
             Thread.Sleep(20)
-        End While
+        Loop
     End Sub
 
     Friend Function NextButtonCommand() As String
