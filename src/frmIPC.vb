@@ -151,10 +151,14 @@ Public Class frmIPC
 
 #End Region
 
-#Region "Structures"
+#Region "Win32"
 
     Private Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
     Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hWnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+
+#End Region
+
+#Region "Structures"
 
     Private Structure COPYDATASTRUCT
         Public dwData As Integer
