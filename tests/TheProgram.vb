@@ -128,7 +128,7 @@ Friend Module TheProgram
                           Mark = At + Text.Length
                       End If
                       Return At >= 0
-                  End Function, "not shown: " & Text & " in: " & Log.ToString().Substring(Mark))
+                  End Function, "not shown: " & Text)
     End Sub
 
     Friend Sub WaitUntil(ByVal Condition As Func(Of Boolean), ByVal What As String)

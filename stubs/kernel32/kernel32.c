@@ -66,8 +66,15 @@ static intptr_t new_handle(int listener, int fd) {
     return h;
 }
 
+static pipe_handle *open_handle(intptr_t h) {
+    if (h >= 1 && h <= MAX_HANDLES && handles[h - 1].used) return &handles[h - 1];
+    fail(ERROR_INVALID_HANDLE);
+    return NULL;
+}
+
 static pipe_handle *connected(intptr_t h) {
-    if (h >= 1 && h <= MAX_HANDLES && handles[h - 1].used && handles[h - 1].fd >= 0) return &handles[h - 1];
+    pipe_handle *p = open_handle(h);
+    if (p && p->fd >= 0) return p;
     fail(ERROR_INVALID_HANDLE);
     return NULL;
 }
@@ -110,11 +117,11 @@ intptr_t CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int ma
 /* Blocks until a client connects to the instance. A signal (Mono sends one to end the thread at
    the program's end) ends the wait with a failure, as do all the calls' waits here. */
 int ConnectNamedPipe(intptr_t h, void *overlapped) {
-    if (h < 1 || h > MAX_HANDLES || !handles[h - 1].used || handles[h - 1].listener < 0)
-        return fail(ERROR_INVALID_HANDLE);
-    int fd = accept4(handles[h - 1].listener, NULL, NULL, SOCK_CLOEXEC);
+    pipe_handle *p = open_handle(h);
+    if (!p || p->listener < 0) return fail(ERROR_INVALID_HANDLE);
+    int fd = accept4(p->listener, NULL, NULL, SOCK_CLOEXEC);
     if (fd < 0) return fail(ERROR_BROKEN_PIPE);
-    handles[h - 1].fd = fd;
+    p->fd = fd;
     return 1;
 }
 
@@ -126,15 +133,16 @@ int DisconnectNamedPipe(intptr_t h) {
 }
 
 int CloseHandle(intptr_t h) {
-    if (h < 1 || h > MAX_HANDLES || !handles[h - 1].used) return fail(ERROR_INVALID_HANDLE);
-    drop_connection(&handles[h - 1]);
+    pipe_handle *p = open_handle(h);
+    if (!p) return 0;
+    drop_connection(p);
     pthread_mutex_lock(&table_lock);
     for (int i = 0; i < listener_count; i++)
-        if (listeners[i].fd == handles[h - 1].listener && --listeners[i].instances == 0) {
+        if (listeners[i].fd == p->listener && --listeners[i].instances == 0) {
             close(listeners[i].fd);
             listeners[i] = listeners[--listener_count];
         }
-    handles[h - 1].used = 0;
+    p->used = 0;
     pthread_mutex_unlock(&table_lock);
     return 1;
 }
