@@ -45,6 +45,23 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub WatcherRetriesUntilTheServiceMayBeStarted()
+        Run(Sub() Form.btnConnect.PerformClick()) ' the service runs from here on, whichever test came first
+        Expect("Headset: Lock")
+        Headset.Type("shutdown")
+        WaitUntil(Function() Ask(Function() Form.btnConnect.Enabled), "still connected")
+        Run(Sub()
+                Form.chkStartService.Checked = False
+                Form.btnConnect.PerformClick()
+            End Sub)
+        Assert.True(Ask(Function() Form.btnConnect.Enabled And Form.cmbDevice.Items.Count = 0))
+        Run(Sub() Form.chkStartService.Checked = True)
+        Expect("Service: started")
+        Expect("Headset: Lock")
+        Assert.True(Ask(Function() Form.btnDisconnect.Enabled))
+    End Sub
+
+    <Fact>
     Public Sub DevicesFollowTheServiceAndTheAudioName()
         Environment.SetEnvironmentVariable("JABRA_DEVICES", "Headset A;Headset B")
         Try
@@ -104,8 +121,8 @@ Public Class ProgramTests
         WaitForWindow(FormWindowState.Normal)
         Run(Sub() Form.Close())
         WaitForWindow(FormWindowState.Minimized)
-        ' The softphone's configure shows it again (a tray double-click has no tray here). Mono makes
-        ' the window anew for its place in the taskbar, and then is slow to tell its state.
+        ' The softphone's configure runs ShowMe, which puts the window back in the taskbar. Mono makes
+        ' the window anew for that and keeps it hidden (README), so only ShowInTaskbar is checked.
         Send("<Command Value=""configure""/>")
         WaitUntil(Function() Ask(Function() Form.ShowInTaskbar), "configure did not show the window")
         SendWindowMessage(&H11, 0)

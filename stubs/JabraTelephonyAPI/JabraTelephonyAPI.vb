@@ -2,9 +2,11 @@
 ' which cannot be had here. It prints to standard output what a headset would show, and takes from
 ' standard input what a person would do at a headset:
 '   attach NAME, detach NAME   a headset is plugged in or pulled out
-'   shutdown                   the device service shuts down
+'   shutdown                   the device service shuts down, and no longer runs
 '   BUTTON True|False          a button of the headsets is pressed or released (e.g. Hook True)
-' Connect attaches one headset per name in JABRA_DEVICES (names separated by ;), or one named Headset.
+' The service does not run when the program starts: Connect starts it if asked to (and shows
+' "Service: started"), or else fails. It attaches one headset per name in JABRA_DEVICES (names
+' separated by ;), or one named Headset.
 Imports System.Collections.Generic
 Imports System.Threading
 
@@ -118,6 +120,7 @@ Public Class DeviceServiceConnector
     Private Shared FOnAttached As DeviceAttachedDelegate
     Private Shared FOnDetached As DeviceDetachedDelegate
     Private Shared FInputReader As Thread
+    Private Shared FServiceRuns As Boolean = False
 
     Public Shared Function GetApiVersion() As Version
         Return GetType(DeviceServiceConnector).Assembly.GetName().Version
@@ -126,6 +129,13 @@ Public Class DeviceServiceConnector
     Public Shared Sub Connect(ByVal AppId As Guid, ByVal SoftphoneName As String, ByVal SoftphoneVersion As Version,
                               ByVal StartService As Boolean, ByVal OnShutdown As ShutdownNotificationDelegate,
                               ByVal OnAttached As DeviceAttachedDelegate, ByVal OnDetached As DeviceDetachedDelegate)
+        If Not FServiceRuns Then
+            If Not StartService Then
+                Throw New InvalidOperationException("The device service is not running.")
+            End If
+            FServiceRuns = True
+            Console.WriteLine("Service: started")
+        End If
         FOnShutdown = OnShutdown
         FOnAttached = OnAttached
         FOnDetached = OnDetached
@@ -202,6 +212,7 @@ Public Class DeviceServiceConnector
                 Next
             ElseIf Line.Trim() = "shutdown" Then
                 Dim OnShutdown As ShutdownNotificationDelegate = FOnShutdown
+                FServiceRuns = False
                 TakeHeadsets(Function(H) True)
                 If OnShutdown IsNot Nothing Then
                     OnShutdown(True)
