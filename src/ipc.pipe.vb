@@ -75,10 +75,10 @@ Module IpcIO
   ''' </summary>
   Public Declare Function ConnectNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr, ByRef lpOverlapped As System.Threading.NativeOverlapped) As Integer
   Public Declare Function DisconnectNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr) As Integer
-  Public Declare Function PeekNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr, ByVal lpBuffer() As Byte, ByVal nBufferSize As Integer, ByVal lpBytesRead As Long, ByVal lpTotalBytesAvail As Long, ByVal lpBytesLeftThisMessage As Long) As Boolean
+  Public Declare Function PeekNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr, ByVal lpBuffer() As Byte, ByVal nBufferSize As Integer, ByRef lpBytesRead As Integer, ByRef lpTotalBytesAvail As Integer, ByRef lpBytesLeftThisMessage As Integer) As Boolean
   Public Declare Function FlushFileBuffers Lib "kernel32" (ByVal hFile As IntPtr) As Integer
   Public Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
-  Public Declare Function GetLastError Lib "kernel32" () As Long
+  Public Declare Function GetLastError Lib "kernel32" () As Integer
   ''' <summary>
   ''' The array is passed as a pointer to its first byte; a zero lpOverlapped makes the read
   ''' blocking.
@@ -90,6 +90,6 @@ Module IpcIO
   ''' Returns nonzero when an instance is free within nTimeOut milliseconds, and zero on timeout or
   ''' when no such pipe exists.
   ''' </summary>
-  Public Declare Function WaitNamedPipe Lib "kernel32" Alias "WaitNamedPipeA" (ByVal lpNamedPipeName As String, ByVal nTimeOut As Long) As Long
+  Public Declare Function WaitNamedPipe Lib "kernel32" Alias "WaitNamedPipeA" (ByVal lpNamedPipeName As String, ByVal nTimeOut As Integer) As Integer
 
 End Module

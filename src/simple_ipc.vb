@@ -100,7 +100,11 @@ Module SimpleIpcTasks
       If canReadMessage(hPipe) Then
         lTmp = ReadFile(hPipe, lpBuffer, SIPCP_INTERNAL_BUFFER_SIZE, lpNumberOfBytesRead, _
               0)
-        response = ByteArrayToTextString(lpBuffer)
+        response = System.Text.Encoding.Default.GetString(lpBuffer, 0, lpNumberOfBytesRead)
+        If lTmp = 0 Then
+          CloseHandle(hPipe)
+          Return TSimpleIpcPipeSendResultType.rtError
+        End If
       End If
     End If
     CloseHandle(hPipe)

@@ -142,8 +142,20 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub ChannelsAreOnePerNameAndNeedAListener()
-        Assert.True(sipcPipeCreateChannel("Rules-Channel", Nothing))
+        Dim Request As String = Nothing, Reply As String = ""
+        Assert.True(sipcPipeCreateChannel("Rules-Channel", Sub(sender As Object, Text As String, ByRef Answer As String)
+                                                               Request = Text
+                                                               Answer = Text
+                                                           End Sub))
         Assert.False(sipcPipeCreateChannel("RULES-channel", Nothing))
+        WaitUntil(Function() WaitNamedPipe("\\.\pipe\Rules-Channel", 0) <> 0, "the channel does not listen")
+        Assert.Equal(TSimpleIpcPipeSendResultType.rtOK, sipcSendMessage("Rules-Channel", "<x/>", Reply))
+        Assert.Equal("<x/>", Request)
+        Assert.Equal("<x/>", Reply)
+        ' A request longer than the buffer arrives whole; a reply as long cannot be read whole.
+        Dim LongText As New String("x"c, 70000)
+        Assert.Equal(TSimpleIpcPipeSendResultType.rtError, sipcSendMessage("Rules-Channel", LongText, Reply))
+        Assert.Equal(LongText, Request)
         Assert.Equal(TSimpleIpcPipeSendResultType.rtChannelNotFound, sipcSendMessage("Nobody-Listens", "<x/>", Nothing))
         Assert.True(sipcPipeDestroyChannel("rules-CHANNEL"))
         Assert.False(PublicIpcChannelExists("Rules-Channel"))

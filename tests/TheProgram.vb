@@ -29,7 +29,7 @@ Friend Module TheProgram
     End Sub
 
     Private Sub OnButtonCommand(ByVal sender As Object, ByVal request As String, ByRef response As String)
-        ButtonCommands.Add(request.TrimEnd(ChrW(0)))
+        ButtonCommands.Add(request)
     End Sub
 
     ''' <summary>

@@ -40,7 +40,7 @@ static pipe_handle handles[MAX_HANDLES];
 static struct { char name[sizeof(((struct sockaddr_un *)0)->sun_path)]; int fd, instances; } listeners[MAX_NAMES];
 static int listener_count;
 static pthread_mutex_t table_lock = PTHREAD_MUTEX_INITIALIZER;
-static __thread long long last_error;
+static __thread int last_error;
 
 static int fail(int code) { last_error = code; errno = code; return 0; }
 
@@ -147,19 +147,19 @@ int CloseHandle(intptr_t h) {
     return 1;
 }
 
-long long GetLastError(void) { return last_error; }
+int GetLastError(void) { return last_error; }
 
 int FlushFileBuffers(intptr_t h) { return connected(h) ? 1 : 0; }
 
-/* The Declare passes the three counts as 64-bit values: each that is not 0 is a pointer. */
-int PeekNamedPipe(intptr_t h, void *buffer, int buffer_size, long long bytes_read,
-                  long long total_bytes_avail, long long bytes_left_this_message) {
+/* Tells only how many bytes wait; the caller's buffer is not filled. */
+int PeekNamedPipe(intptr_t h, void *buffer, int buffer_size, uint32_t *bytes_read,
+                  uint32_t *total_bytes_avail, uint32_t *bytes_left_this_message) {
     pipe_handle *p = connected(h);
     int avail = 0;
     if (!p) return 0;
     if (p->rest) avail = p->restlen - p->restoff;
     else if (ioctl(p->fd, FIONREAD, &avail) < 0) return fail(ERROR_BROKEN_PIPE);
-    if (total_bytes_avail) *(uint32_t *)(intptr_t)total_bytes_avail = avail;
+    if (total_bytes_avail) *total_bytes_avail = avail;
     return 1;
 }
 
@@ -224,7 +224,7 @@ intptr_t CreateFileA(const char *name, int desired_access, int share_mode, void 
 }
 
 /* Answers whether a server listens on the name, from /proc/net/unix, without connecting to it. */
-long long WaitNamedPipeA(const char *name, long long timeout) {
+int WaitNamedPipeA(const char *name, int timeout) {
     char line[512], path[300], wanted[300];
     unsigned long flags;
     int found = 0;
