@@ -236,8 +236,9 @@ Public Class frmMain
     ''' <summary>
     ''' Maps a headset button to the command number sent to the softphone, and -1 means send
     ''' nothing. Keypad keys act on release (Value False): 0-9, Hash 10, CharH 11, CharP 30.
-    ''' MultiLED gives 24 on either edge. Hook gives 23 going off-hook and 24 going on-hook, and
-    ''' nothing if the line already has that hook state.
+    ''' KeyPadStar gives 18 on press. MultiLED gives 24 on either edge. Hook gives 23 going off-hook
+    ''' and 24 going on-hook, and nothing if the line (on-hook when there is none) already has that
+    ''' hook state.
     ''' </summary>
     Private Function GenerateJabraButtonCommand(ByVal Btn As ButtonEvent, ByVal Value As Boolean) As Integer
         Dim Result As Integer = -1
@@ -261,9 +262,9 @@ Public Class frmMain
 
                 End If
             Case ButtonEvent.KeyPadStar
-                Return 18
+                If Value Then Return 18
             Case ButtonEvent.Hook
-                If Line.HookState <> Value Then
+                If (Line IsNot Nothing AndAlso Line.HookState) <> Value Then
                     If Value Then
                         Result = 23
                     Else

@@ -96,18 +96,21 @@ Public Class ProgramTests
     Public Sub HeadsetButtonsReachTheSoftphone()
         Init()
         Expect("Headset: Lock")
+        Headset.Type("Hook True") ' before any phone status: there is no line yet
+        Expect("Headset: SetHookState True")
+        Assert.Equal("<?xml version=""1.0"" encoding=""utf-8""?><Command Type=""ButtonEvent"" Value=""23""/>", NextButtonCommand())
         Send(Status("false", "idle"))
         Expect("Headset: SetMicrophoneMute False")
-        Headset.Type("Hook True")
-        Expect("Headset: SetHookState True")
-        Assert.Contains("Type=""ButtonEvent"" Value=""23""", NextButtonCommand())
         Headset.Type("KeyPad7 True")
         Headset.Type("KeyPad7 False")
         Assert.Contains("Value=""7""", NextButtonCommand())
+        Headset.Type("KeyPadStar True")
+        Headset.Type("KeyPadStar False")
+        Assert.Contains("Value=""18""", NextButtonCommand())
         Headset.Type("Flash True")
         Headset.Type("Flash True")
         Assert.Contains("Value=""24""", NextButtonCommand())
-        ' Nothing came of the key's press and of the first Flash.
+        ' Nothing came of the keys' other edges and of the first Flash.
         Thread.Sleep(300)
         Assert.Empty(ButtonCommands)
     End Sub
