@@ -23,7 +23,8 @@ Public Class frmMain
     Private Const WM_SET_DEVICE_HOOK As Integer = &H401
 
     ''' <summary>
-    ''' Set by the service shutdown callback. When True, closing skips Disconnect.
+    ''' Set by the service shutdown callback and cleared by the next connect. When True, closing skips
+    ''' Disconnect.
     ''' </summary>
     Private FServerIsShuttingDown As Boolean = False
     Private FCanCloseForm As Boolean = False
@@ -154,6 +155,7 @@ Public Class frmMain
             btnConnect.Enabled = False
             btnDisconnect.Enabled = True
             FConnected = True
+            FServerIsShuttingDown = False
         Catch ex As Exception
         End Try
 
@@ -401,6 +403,7 @@ Public Class frmMain
             Me.Invoke(D, New Object() {ServerIsShuttingDown})
         Else
             FServerIsShuttingDown = ServerIsShuttingDown
+            FConnected = False
             FCurrentDevice = Nothing
             btnConnect.Enabled = True
             chkStartService.Enabled = True

@@ -48,17 +48,26 @@ Public Class ProgramTests
     Public Sub WatcherRetriesUntilTheServiceMayBeStarted()
         Run(Sub() Form.btnConnect.PerformClick()) ' the service runs from here on, whichever test came first
         Expect("Headset: Lock")
-        Headset.Type("shutdown")
-        WaitUntil(Function() Ask(Function() Form.btnConnect.Enabled), "still connected")
         Run(Sub()
+                Form.btnDisconnect.PerformClick()
                 Form.chkStartService.Checked = False
-                Form.btnConnect.PerformClick()
             End Sub)
+        Headset.Type("shutdown")
+        Thread.Sleep(300)
+        Run(Sub() Form.btnConnect.PerformClick())
         Assert.True(Ask(Function() Form.btnConnect.Enabled And Form.cmbDevice.Items.Count = 0))
         Run(Sub() Form.chkStartService.Checked = True)
         Expect("Service: started")
         Expect("Headset: Lock")
         Assert.True(Ask(Function() Form.btnDisconnect.Enabled))
+        ' A service that shuts down while connected is started again by the watcher too, and is then
+        ' told of the program's end.
+        Headset.Type("shutdown")
+        Expect("Service: started")
+        Expect("Headset: Lock")
+        Send("<Command Value=""terminate""/>")
+        Expect("Headset: Unlock")
+        Assert.True(UIThread.Join(10000), "the window stays open")
     End Sub
 
     <Fact>
