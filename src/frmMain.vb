@@ -141,6 +141,8 @@ Public Class frmMain
         Catch ex As System.Exception
         End Try
         FConnected = False
+        FCurrentDevice = Nothing
+        cmbDevice.Items.Clear()
         'Connect to the device service
         Try
             DeviceServiceConnector.Connect(System.Guid.Empty, _

@@ -75,13 +75,16 @@ Public Class ProgramTests
         Environment.SetEnvironmentVariable("JABRA_DEVICES", "Headset A;Headset B")
         Try
             Init("headset b")
+            Expect("Headset A: Lock")
+            Expect("Headset A: Unlock")
+            Expect("Headset B: Lock")
+            Assert.Equal("Headset B", Ask(Function() Form.cmbDevice.SelectedItem.ToString()))
+            Init("headset b") ' again: the list starts anew, and the new Headset B is locked
+            Expect("Headset B: Lock")
+            Assert.True(Ask(Function() Form.cmbDevice.Items.Count = 2))
         Finally
             Environment.SetEnvironmentVariable("JABRA_DEVICES", Nothing)
         End Try
-        Expect("Headset A: Lock")
-        Expect("Headset A: Unlock")
-        Expect("Headset B: Lock")
-        Assert.Equal("Headset B", Ask(Function() Form.cmbDevice.SelectedItem.ToString()))
         Headset.Type("detach Headset B")
         WaitUntil(Function() Ask(Function() Form.cmbDevice.Items.Count = 1), "Headset B stays in the list")
         Headset.Type("shutdown")
