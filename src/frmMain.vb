@@ -81,7 +81,7 @@ Public Class frmMain
         Catch ex As Exception
             V = ""
         End Try
-        If V < "1.3.0.0" Then
+        If V = "" OrElse New Version(V) < New Version("1.3.0.0") Then
             MsgBox("Please install Jabra PC Suite 2.9.2778.0 or better!", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly)
 
             FCanCloseForm = True
