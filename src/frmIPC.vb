@@ -118,7 +118,7 @@ Public Class frmIPC
             'Initialize message data
             s.dwData = NS_IPC_MESSAGE_ID
             s.lpData = iMSG_PtrGlobal
-            s.cbData = sMsg.Length
+            s.cbData = System.Text.Encoding.Default.GetByteCount(sMsg)
             iPtr = Runtime.InteropServices.Marshal.AllocHGlobal(Runtime.InteropServices.Marshal.SizeOf(s))
             'Place message structure:
             gch1 = Runtime.InteropServices.GCHandle.Alloc(iPtr, Runtime.InteropServices.GCHandleType.Pinned)

@@ -57,6 +57,7 @@ Public Class frmMain
             Case &H11, &H16
                 FCanCloseForm = True
                 m.Result = New IntPtr(1) 'Let the form close when the Windows session ends
+                MyBase.WndProc(m)
             Case WM_SET_DEVICE_HOOK
                 If m.WParam <> IntPtr.Zero Then
                     F = True
@@ -537,10 +538,11 @@ Public Class frmMain
     ''' </summary>
     Private Sub ReflectDeviceBtnEvent(ByVal BtnEvent As JabraTelephonyAPI.ButtonEvent, ByVal Value As Boolean)
         'reflect the button events back onto the device.. the physical headset button should turn on or off depending on the state of this button event.
-        If FCurrentDevice IsNot Nothing Then
+        Dim Device As IDevice = FCurrentDevice
+        If Device IsNot Nothing Then
             If BtnEvent = ButtonEvent.Hook Then
                 FLastHookState = Value
-                FCurrentDevice.SetHookState(Value)
+                Device.SetHookState(Value)
             End If
         End If
     End Sub

@@ -16,6 +16,7 @@ Public Class SimplePipeServer
     ServerPipeName = name
     MyThread = New System.Threading.Thread(AddressOf handleRun)
     MyThread.IsBackground = True
+    bRunning = True
     MyThread.Start()
   End Sub
   Public ReadOnly Property name() As String
@@ -25,7 +26,6 @@ Public Class SimplePipeServer
   End Property
 
   Private Sub handleRun()
-    bRunning = True
     Dim myWorker As SimpleIpcPipeWorker, dwMode As Integer
     Dim sFullName As String = "\\.\pipe\" & ServerPipeName
     Dim rValue As Integer, dwOpenMode As Integer

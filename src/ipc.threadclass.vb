@@ -10,11 +10,11 @@ Public Class ThreadClass
     MyBase.New()
     MyThread = New System.Threading.Thread(AddressOf handleRun)
     MyThread.IsBackground = True
+    bRunning = True
     MyThread.Start()
   End Sub
 
   Public Sub handleRun()
-    bRunning = True
     While bRunning = True
       System.Threading.Thread.Sleep(100)
     End While

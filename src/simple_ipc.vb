@@ -91,6 +91,7 @@ Module SimpleIpcTasks
     Dim lpRequestBuffer() As Byte = TextStringToByteArray(request)
     lTmp = WriteFile(hPipe, lpRequestBuffer, lpRequestBuffer.Length, lpNumberOfBytesWritten, 0)
     If lTmp = 0 Then
+      CloseHandle(hPipe)
       sipcSendMessage = TSimpleIpcPipeSendResultType.rtError
       Exit Function
     End If
