@@ -30,7 +30,7 @@ Public Class SimpleIpcPipeWorker
       System.Array.Clear(lpBuffer, 0, SIPCP_INTERNAL_BUFFER_SIZE)
       rValue = ReadFile(hPipe, lpBuffer, SIPCP_INTERNAL_BUFFER_SIZE, lTmp, 0)
       If (rValue > 0) Then
-        sMessage = sMessage & System.Text.Encoding.Default.GetString(lpBuffer, 0, lTmp)
+        sMessage = sMessage & SimpleIpcTasks.ByteArrayToTextString(lpBuffer, lTmp)
         Exit While
       Else
         ' ERROR_MORE_DATA means a full chunk of a longer message arrived; append it and read
@@ -41,7 +41,7 @@ Public Class SimpleIpcPipeWorker
             sMessage = Nothing
             Exit While
           Else
-            sMessage = sMessage & System.Text.Encoding.Default.GetString(lpBuffer, 0, lTmp)
+            sMessage = sMessage & SimpleIpcTasks.ByteArrayToTextString(lpBuffer, lTmp)
           End If
         End If
       End If

@@ -101,7 +101,7 @@ Module SimpleIpcTasks
       If canReadMessage(hPipe) Then
         lTmp = ReadFile(hPipe, lpBuffer, SIPCP_INTERNAL_BUFFER_SIZE, lpNumberOfBytesRead, _
               0)
-        response = System.Text.Encoding.Default.GetString(lpBuffer, 0, lpNumberOfBytesRead)
+        response = ByteArrayToTextString(lpBuffer, lpNumberOfBytesRead)
         If lTmp = 0 Then
           CloseHandle(hPipe)
           Return TSimpleIpcPipeSendResultType.rtError
@@ -138,9 +138,9 @@ Module SimpleIpcTasks
     Dim t As System.Text.Encoding = System.Text.Encoding.Default
     Return t.GetBytes(str)
   End Function
-  Public Function ByteArrayToTextString(ByRef Barr As Byte()) As String
+  Public Function ByteArrayToTextString(ByRef Barr As Byte(), ByVal Count As Integer) As String
     Dim t As System.Text.Encoding = System.Text.Encoding.Default
-    Return t.GetString(Barr)
+    Return t.GetString(Barr, 0, Count)
   End Function
 
 End Module
