@@ -46,9 +46,7 @@ Public Class clsSoftPhone
 
     Public ReadOnly Property CurrentLine As clsVirtualLine
         Get
-            Dim Result As clsVirtualLine
-            Result = Me.VirtualLine(Me.CurrentLineID)
-            Return Result
+            Return Me.VirtualLine(Me.CurrentLineID)
         End Get
     End Property
 
@@ -109,8 +107,7 @@ Public Class clsSoftPhone
     ''' </summary>
     Public Function Str2LineCallState(ByVal AStr As String) As eLineCallState
         Dim Result As eLineCallState = eLineCallState.sIdle
-        Dim AStrTmp As String = AStr.ToLower
-        Select Case AStrTmp
+        Select Case AStr.ToLower
             Case "idle"
                 Result = eLineCallState.sIdle
             Case "offering"

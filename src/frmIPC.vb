@@ -97,7 +97,6 @@ Public Class frmIPC
         Const WM_COPYDATA As Integer = &H4A
         Dim WndHandle As IntPtr
         Dim s As COPYDATASTRUCT
-        Dim sMsg As String
         Dim iMSG_PtrGlobal As IntPtr
         Dim gch2 As System.Runtime.InteropServices.GCHandle
         Dim iPtr As IntPtr
@@ -109,16 +108,15 @@ Public Class frmIPC
         ' dropped, not retried.
         If Not WndHandle.Equals(IntPtr.Zero) And AStr.Length > 0 Then
             s = New COPYDATASTRUCT
-            sMsg = AStr
             'Send message structure pointer:
-            iMSG_PtrGlobal = Runtime.InteropServices.Marshal.StringToHGlobalAnsi(sMsg)
+            iMSG_PtrGlobal = Runtime.InteropServices.Marshal.StringToHGlobalAnsi(AStr)
             gch2 = Runtime.InteropServices.GCHandle.Alloc(iMSG_PtrGlobal, Runtime.InteropServices.GCHandleType.Pinned)
 
             Const NS_IPC_MESSAGE_ID As Integer = 0
             'Initialize message data
             s.dwData = NS_IPC_MESSAGE_ID
             s.lpData = iMSG_PtrGlobal
-            s.cbData = System.Text.Encoding.Default.GetByteCount(sMsg)
+            s.cbData = System.Text.Encoding.Default.GetByteCount(AStr)
             iPtr = Runtime.InteropServices.Marshal.AllocHGlobal(Runtime.InteropServices.Marshal.SizeOf(s))
             'Place message structure:
             gch1 = Runtime.InteropServices.GCHandle.Alloc(iPtr, Runtime.InteropServices.GCHandleType.Pinned)

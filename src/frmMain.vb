@@ -50,7 +50,6 @@ Public Class frmMain
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 
-        Dim F As Boolean = False
         Select Case m.Msg
             ' Session-end messages. Without FCanCloseForm the closing handler would cancel and
             ' only hide the window.
@@ -59,11 +58,8 @@ Public Class frmMain
                 m.Result = New IntPtr(1) 'Let the form close when the Windows session ends
                 MyBase.WndProc(m)
             Case WM_SET_DEVICE_HOOK
-                If m.WParam <> IntPtr.Zero Then
-                    F = True
-                End If
                 If (FCurrentDevice IsNot Nothing) Then
-                    SetDeviceHook(F)
+                    SetDeviceHook(m.WParam <> IntPtr.Zero)
                 End If
             Case Else
                 MyBase.WndProc(m)
@@ -114,8 +110,7 @@ Public Class frmMain
 
 
     Private Sub NotifyIcon1_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NotifyIcon1.DoubleClick
-        Dim ME2 As MouseEventArgs = e
-        If ME2.Button = Windows.Forms.MouseButtons.Left Then
+        If CType(e, MouseEventArgs).Button = Windows.Forms.MouseButtons.Left Then
             ShowMe()
         End If
     End Sub
@@ -386,13 +381,11 @@ Public Class frmMain
     ''' </summary>
     Private Sub UpdateDevice()
         Dim Line As clsVirtualLine = Nothing
-        Dim HookState As Boolean = False
         If FCurrentDevice IsNot Nothing Then
             Line = FSoftPhone.CurrentLine
             If Line IsNot Nothing Then
                 SetDeviceRinger(Line.State = eLineCallState.sOffering)
-                HookState = Line.HookState
-                SetDeviceHook(HookState)
+                SetDeviceHook(Line.HookState)
             Else
                 SetDeviceRinger(False)
             End If
@@ -458,10 +451,8 @@ Public Class frmMain
         ReflectDeviceBtnEvent(BtnEvent, Value)
 
         If Me.InvokeRequired Then
-            Dim BE As JabraTelephonyAPI.ButtonEvent = BtnEvent
-            Dim V As Boolean = Value
             Try
-                Me.Invoke(New JabraOnButtonEventDelegate(AddressOf InternalOnBtnEvent), New Object() {BE, V})
+                Me.Invoke(New JabraOnButtonEventDelegate(AddressOf InternalOnBtnEvent), New Object() {BtnEvent, Value})
             Catch ex As Exception
             End Try
         End If

@@ -44,9 +44,7 @@ Module SimpleIpcTasks
       sipcPipeDestroyChannel = False
     Else
       g_ChannelList.RemoveChannel(name)
-      Dim b As Boolean
-      b = True
-      Return b
+      Return True
     End If
   End Function
 
