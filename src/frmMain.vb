@@ -234,8 +234,8 @@ Public Class frmMain
     End Function
 
     ''' <summary>
-    ''' Maps a headset button to the command number sent to the softphone, and -1 means send
-    ''' nothing. Keypad keys act on release (Value False): 0-9, Hash 10, CharH 11, CharP 30.
+    ''' Maps a headset button to the softphone's button code (modXPhoneStuff) sent as the command,
+    ''' and -1 means send nothing. Keypad keys act on release (Value False): 0-9, Hash 10, CharH 11, CharP 30.
     ''' KeyPadStar gives 18 on press. MultiLED gives 24 on either edge. Hook gives 23 going off-hook
     ''' and 24 going on-hook, and nothing if the line (on-hook when there is none) already has that
     ''' hook state.
@@ -245,7 +245,7 @@ Public Class frmMain
         Dim Line As clsVirtualLine = FSoftPhone.CurrentLine
         Select Case Btn
             Case ButtonEvent.Redial
-                Return 54
+                Return XPHONE_BUTTON_REDIAL
             Case ButtonEvent.Flash
                 ' Only every second Flash press counts. The first press sets the counter to 1 and
                 ' returns -1. The second resets it to 0 and returns 24 if a line exists.
@@ -255,20 +255,20 @@ Public Class frmMain
                 Else
                     FFlashCounter = 0
                     If Line IsNot Nothing Then
-                        Return 24
+                        Return XPHONE_BUTTON_HANGUP
                     Else
                         Return -1
                     End If
 
                 End If
             Case ButtonEvent.KeyPadStar
-                If Value Then Return 18
+                If Value Then Return XPHONE_BUTTON_MUTE
             Case ButtonEvent.Hook
                 If (Line IsNot Nothing AndAlso Line.HookState) <> Value Then
                     If Value Then
-                        Result = 23
+                        Result = XPHONE_BUTTON_DIAL
                     Else
-                        Result = 24
+                        Result = XPHONE_BUTTON_HANGUP
                     End If
                 End If
 
@@ -276,41 +276,41 @@ Public Class frmMain
                 If Not Value Then
                     Select Case Btn
                         Case ButtonEvent.KeyPad0
-                            Result = 0
+                            Result = XPHONE_BUTTON_0
                         Case ButtonEvent.KeyPad1
-                            Result = 1
+                            Result = XPHONE_BUTTON_1
                         Case ButtonEvent.KeyPad2
-                            Result = 2
+                            Result = XPHONE_BUTTON_2
                         Case ButtonEvent.KeyPad3
-                            Result = 3
+                            Result = XPHONE_BUTTON_3
                         Case ButtonEvent.KeyPad4
-                            Result = 4
+                            Result = XPHONE_BUTTON_4
                         Case ButtonEvent.KeyPad5
-                            Result = 5
+                            Result = XPHONE_BUTTON_5
                         Case ButtonEvent.KeyPad6
-                            Result = 6
+                            Result = XPHONE_BUTTON_6
                         Case ButtonEvent.KeyPad7
-                            Result = 7
+                            Result = XPHONE_BUTTON_7
                         Case ButtonEvent.KeyPad8
-                            Result = 8
+                            Result = XPHONE_BUTTON_8
                         Case ButtonEvent.KeyPad9
-                            Result = 9
+                            Result = XPHONE_BUTTON_9
                         Case ButtonEvent.CharH
-                            Result = 11
+                            Result = XPHONE_BUTTON_HASH
                         Case ButtonEvent.KeyPadHash
-                            Result = 10
+                            Result = XPHONE_BUTTON_STAR
                         Case ButtonEvent.CharP
-                            Result = 30
+                            Result = XPHONE_BUTTON_BACKSPACE
                         Case ButtonEvent.MultiLED
-                            Result = 24
+                            Result = XPHONE_BUTTON_HANGUP
                         Case ButtonEvent.Flash, ButtonEvent.Backspace, ButtonEvent.CharK
                     End Select
                 Else
                     Select Case Btn
                         Case ButtonEvent.KeyPadStar
-                            Result = 18
+                            Result = XPHONE_BUTTON_MUTE
                         Case ButtonEvent.MultiLED
-                            Result = 24
+                            Result = XPHONE_BUTTON_HANGUP
                     End Select
                 End If
         End Select

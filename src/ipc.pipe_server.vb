@@ -6,7 +6,7 @@ Public Class SimplePipeServer
 
   Private bRunning As Boolean = False
   Private MyThread As System.Threading.Thread = Nothing
-  Private hPipe As Integer = -1
+  Private hPipe As Integer = INVALID_HANDLE_VALUE
   Private ServerPipeName As String
   Private callback As PipeServerCallback
 
