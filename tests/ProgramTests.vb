@@ -1,7 +1,7 @@
 Imports System.Threading
 
 ''' <summary>
-''' One test a job of shared/JOBS.md, each on the program started anew in this process.
+''' What the program does, each test on the program started anew in this process.
 ''' </summary>
 Public Class ProgramTests
     Implements IDisposable

@@ -1,7 +1,7 @@
 Imports System.Xml
 
 ''' <summary>
-''' The rules that the jobs rest on: the soft phone's status and its lines.
+''' The rules that the program rests on: the soft phone's status and its lines.
 ''' </summary>
 Public Class RuleTests
 
