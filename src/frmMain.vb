@@ -85,6 +85,9 @@ Public Class frmMain
             Me.Close()
             Return
         End If
+        ' Opened only now that the window has its handle and the service box is checked, so the
+        ' softphone's first init is handled on the window's thread and can start the service.
+        sipcPipeCreateChannel(IpcJabraChannelName, AddressOf OnIpcCommand)
     End Sub
 
     ''' <summary>
@@ -471,7 +474,6 @@ Public Class frmMain
     Sub New()
         InitializeComponent()
         CreateSimpleIpcPipeEnvironment()
-        sipcPipeCreateChannel(IpcJabraChannelName, AddressOf OnIpcCommand)
         LinkLabel1.Links.Item(0).LinkData = "www.softphone-vendor.example"
         FSoftPhone = New clsSoftPhone
     End Sub

@@ -33,7 +33,7 @@ Friend Module TheProgram
     End Sub
 
     ''' <summary>
-    ''' Starts the program anew and waits until its window has loaded.
+    ''' Starts the program anew and waits until its window has loaded and its channel listens.
     ''' </summary>
     Friend Sub StartProgram()
         Dim Loaded As New ManualResetEventSlim()
@@ -46,6 +46,7 @@ Friend Module TheProgram
         UIThread.IsBackground = True
         UIThread.Start()
         Assert.True(Loaded.Wait(20000), "frmMain did not load")
+        WaitUntil(Function() WaitNamedPipe("\\.\pipe\" & SoftphoneChannel, 0) <> 0, "the softphone channel does not listen")
         ForgetShown()
     End Sub
 
