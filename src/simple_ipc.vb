@@ -57,11 +57,11 @@ Module SimpleIpcTasks
   ''' Nothing on entry, so pass "" to receive one.
   ''' </summary>
   Public Function sipcSendMessage(ByVal name As String, ByVal request As String, ByRef response As String) As TSimpleIpcPipeSendResultType
-    Dim hPipe As IntPtr = CType(INVALID_HANDLE_VALUE, IntPtr), dwWaitTime As Long, lpBuffer() As Byte = New Byte(SIPCP_INTERNAL_BUFFER_SIZE) {}
+    Dim hPipe As IntPtr = CType(INVALID_HANDLE_VALUE, IntPtr), dwWaitResult As Long, lpBuffer() As Byte = New Byte(SIPCP_INTERNAL_BUFFER_SIZE) {}
     Dim lTmp As Integer, lpNumberOfBytesRead As Integer, lpNumberOfBytesWritten As Integer, sFullName As String = "\\.\pipe\" & name, lCode As Long, i As Integer
     ' Waits 5 ms; zero means no instance became free in time or the pipe does not exist.
-    dwWaitTime = WaitNamedPipe(sFullName, 5)
-    If dwWaitTime = 0 Then
+    dwWaitResult = WaitNamedPipe(sFullName, 5)
+    If dwWaitResult = 0 Then
       Return TSimpleIpcPipeSendResultType.rtChannelNotFound
     End If
     i = 0
