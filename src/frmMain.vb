@@ -238,10 +238,10 @@ Public Class frmMain
 
     ''' <summary>
     ''' Maps a headset button to the softphone's button code (modXPhoneStuff) sent as the command,
-    ''' and -1 means send nothing. Keypad keys act on release (Value False): 0-9, Hash 10, CharH 11, CharP 30.
-    ''' KeyPadStar gives 18 on press. MultiLED gives 24 on either edge. Hook gives 23 going off-hook
-    ''' and 24 going on-hook, and nothing if the line (on-hook when there is none) already has that
-    ''' hook state.
+    ''' and -1 means send nothing. Keypad keys act on release (Value False): 0-9, Hash 10, CharH 11,
+    ''' CharP 30. KeyPadStar gives 18 on press. MultiLED gives 24 on either edge. Hook gives 23 going
+    ''' off-hook and 24 going on-hook, and nothing if the line (on-hook when there is none) already
+    ''' has that hook state.
     ''' </summary>
     Private Function GenerateJabraButtonCommand(ByVal Btn As ButtonEvent, ByVal Value As Boolean) As Integer
         Dim Result As Integer = -1
@@ -264,8 +264,6 @@ Public Class frmMain
                     End If
 
                 End If
-            Case ButtonEvent.KeyPadStar
-                If Value Then Return XPHONE_BUTTON_MUTE
             Case ButtonEvent.Hook
                 If (Line IsNot Nothing AndAlso Line.HookState) <> Value Then
                     If Value Then
