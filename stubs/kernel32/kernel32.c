@@ -12,6 +12,7 @@
 #define _GNU_SOURCE
 #include <errno.h>
 #include <fcntl.h>
+#include <poll.h>
 #include <pthread.h>
 #include <stddef.h>
 #include <stdint.h>
@@ -114,11 +115,25 @@ intptr_t CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int ma
     return new_handle(listener, -1);
 }
 
-/* Blocks until a client connects to the instance. A signal (Mono sends one to end the thread at
-   the program's end) ends the wait with a failure, as do all the calls' waits here. */
+/* Mono's, where the program runs under Mono: true once the runtime ends the program. */
+extern int mono_runtime_is_shutting_down(void) __attribute__((weak));
+
+/* Waits until fd has something to read, or until the program ends. A signal does not end the wait
+   (Mono's collector sends them to all threads); Mono's signal to end the thread at the program's
+   end may come just before the wait begins, so the wait looks every 100 ms whether Mono ends the
+   program. */
+static int wait_readable(int fd) {
+    struct pollfd ready = {fd, POLLIN, 0};
+    while (poll(&ready, 1, 100) <= 0)
+        if (mono_runtime_is_shutting_down && mono_runtime_is_shutting_down()) return 0;
+    return 1;
+}
+
+/* Blocks until a client connects to the instance; fails when the program ends. */
 int ConnectNamedPipe(intptr_t h, void *overlapped) {
     pipe_handle *p = open_handle(h);
     if (!p || p->listener < 0) return fail(ERROR_INVALID_HANDLE);
+    if (!wait_readable(p->listener)) return fail(ERROR_BROKEN_PIPE);
     int fd = accept4(p->listener, NULL, NULL, SOCK_CLOEXEC);
     if (fd < 0) return fail(ERROR_BROKEN_PIPE);
     p->fd = fd;
@@ -171,7 +186,7 @@ int ReadFile(intptr_t h, char *buffer, int size, int *bytes_read, intptr_t overl
     if (!p) return 0;
     if (!p->rest) {
         ssize_t length, got;
-        length = recv(p->fd, NULL, 0, MSG_PEEK | MSG_TRUNC);
+        length = wait_readable(p->fd) ? recv(p->fd, NULL, 0, MSG_PEEK | MSG_TRUNC) : -1;
         if (length <= 0) return fail(ERROR_BROKEN_PIPE);
         p->rest = malloc(length);
         got = recv(p->fd, p->rest, length, 0);
