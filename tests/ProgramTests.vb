@@ -168,8 +168,13 @@ Public Class ProgramTests
         Assert.Equal("<x/>", Request)
         Assert.Equal("<x/>", Reply)
         ' A request longer than the buffer arrives whole; a reply as long cannot be read whole.
-        Dim LongText As New String("x"c, 70000)
-        Assert.Equal(TSimpleIpcPipeSendResultType.rtError, sipcSendMessage("Rules-Channel", LongText, Reply))
+        ' Until the server has made its next instance, the name is gone (as on Windows): sent again.
+        Dim LongText As New String("x"c, 70000), Result As TSimpleIpcPipeSendResultType
+        WaitUntil(Function()
+                      Result = sipcSendMessage("Rules-Channel", LongText, Reply)
+                      Return Result <> TSimpleIpcPipeSendResultType.rtChannelNotFound
+                  End Function, "the channel is gone")
+        Assert.Equal(TSimpleIpcPipeSendResultType.rtError, Result)
         Assert.Equal(LongText, Request)
         Assert.Equal(TSimpleIpcPipeSendResultType.rtChannelNotFound, sipcSendMessage("Nobody-Listens", "<x/>", Nothing))
         Assert.True(sipcPipeDestroyChannel("rules-CHANNEL"))
