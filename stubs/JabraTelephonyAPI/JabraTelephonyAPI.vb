@@ -195,8 +195,30 @@ Public Class DeviceServiceConnector
         End SyncLock
     End Function
 
+    Private Structure PollFd
+        Public Fd As Integer
+        Public Events As Short
+        Public ReturnedEvents As Short
+    End Structure
+
+    Private Declare Function poll Lib "libc" (ByRef Fds As PollFd, ByVal Count As UInteger, ByVal Timeout As Integer) As Integer
+
+    ''' <summary>
+    ''' Reads only when standard input holds something, and waits for it in 100 ms steps: Mono ends
+    ''' this thread at the program's end with a signal that a thread inside Mono's read can miss, and
+    ''' then waits for the thread for ever. Peek tells whether lines read before are still buffered.
+    ''' </summary>
+    Private Shared Function NextLine(ByVal MayHoldLines As Boolean) As String
+        Dim Input As New PollFd With {.Fd = 0, .Events = 1} ' POLLIN
+        If Not (MayHoldLines AndAlso Console.In.Peek() >= 0) Then
+            While poll(Input, 1, 100) <= 0
+            End While
+        End If
+        Return Console.ReadLine()
+    End Function
+
     Private Shared Sub ReadInput()
-        Dim Line As String = Console.ReadLine()
+        Dim Line As String = NextLine(False)
         While Line IsNot Nothing
             Dim Words As String() = Line.Trim().Split(New Char() {" "c}, 2)
             Dim Button As ButtonEvent
@@ -231,7 +253,7 @@ Public Class DeviceServiceConnector
             Else
                 Console.WriteLine("Cannot read: " & Line)
             End If
-            Line = Console.ReadLine()
+            Line = NextLine(True)
         End While
     End Sub
 End Class
