@@ -98,7 +98,7 @@ intptr_t CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int ma
     } else if (listener_count < MAX_NAMES) {
         struct sockaddr_un address;
         socklen_t length = pipe_address(name, &address);
-        int fd = socket(AF_UNIX, SOCK_SEQPACKET | SOCK_CLOEXEC, 0);
+        int fd = socket(AF_UNIX, SOCK_SEQPACKET | SOCK_CLOEXEC | SOCK_NONBLOCK, 0);
         if (fd >= 0 && bind(fd, (struct sockaddr *)&address, length) == 0 && listen(fd, max_instances) == 0) {
             snprintf(listeners[listener_count].name, sizeof listeners[0].name, "%s", name);
             listeners[listener_count].instances = 1;
@@ -133,8 +133,11 @@ static int wait_readable(int fd) {
 int ConnectNamedPipe(intptr_t h, void *overlapped) {
     pipe_handle *p = open_handle(h);
     if (!p || p->listener < 0) return fail(ERROR_INVALID_HANDLE);
-    if (!wait_readable(p->listener)) return fail(ERROR_BROKEN_PIPE);
-    int fd = accept4(p->listener, NULL, NULL, SOCK_CLOEXEC);
+    int fd;
+    do {
+        if (!wait_readable(p->listener)) return fail(ERROR_BROKEN_PIPE);
+        fd = accept4(p->listener, NULL, NULL, SOCK_CLOEXEC);
+    } while (fd < 0 && errno == EAGAIN);   /* another instance of the name took the client */
     if (fd < 0) return fail(ERROR_BROKEN_PIPE);
     p->fd = fd;
     return 1;
