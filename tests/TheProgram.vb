@@ -20,12 +20,15 @@ Friend Module TheProgram
     Private Mark As Integer = 0
     Friend Form As frmMain
     Friend UIThread As Thread
+    Private SecondPhoneInstance As SimplePipeServer
 
     Sub New()
         Console.SetOut(Log)
         Console.SetIn(Headset)
         CreateSimpleIpcPipeEnvironment()
         sipcPipeCreateChannel(PhoneChannel, AddressOf OnButtonCommand)
+        ' A second instance keeps the name while the first one's worker closes its own.
+        SecondPhoneInstance = New SimplePipeServer(PhoneChannel, AddressOf OnButtonCommand)
     End Sub
 
     Private Sub OnButtonCommand(ByVal sender As Object, ByVal request As String, ByRef response As String)
